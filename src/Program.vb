@@ -38,6 +38,10 @@ Module Program
         Dim filename As String = "EMail_Send.txt"
 
         Dim oMailMesage As New MailMessage(oEMail.FromEMailAdress, oMailSend.ToEMailAdress, oMailSend.Subject, oMailSend.Body)
+        oMailMesage.From = New MailAddress(oEMail.FromEMailAdress, oEMail.FromEMailName)
+        If oEMail.ReplyEMailAdress.Length > 0 Then
+            oMailMesage.ReplyToList.Add(oEMail.ReplyEMailAdress)
+        End If
 
         ' An empty string means the field is unused. A null in the JSON leaves the non-empty
         ' default in place, so these fields are never Nothing here.
