@@ -37,81 +37,83 @@ Module Program
     Public Function CreateMessageWithAttachment() As String
         Dim filename As String = "EMail_Send.txt"
 
-        Dim oMailMesage As New MailMessage(oEMail.FromEMailAdress, oMailSend.ToEMailAdress, oMailSend.Subject, oMailSend.Body)
-        oMailMesage.From = New MailAddress(oEMail.FromEMailAdress, oEMail.FromEMailName)
-        If oEMail.ReplyEMailAdress.Length > 0 Then
-            oMailMesage.ReplyToList.Add(oEMail.ReplyEMailAdress)
-        End If
-
-        ' An empty string means the field is unused. A null in the JSON leaves the non-empty
-        ' default in place, so these fields are never Nothing here.
-        If oMailSend.BCCEMailAdress.Length > 0 Then
-            Dim BCC As New MailAddress(oMailSend.BCCEMailAdress)
-            oMailMesage.Bcc.Add(BCC)
-        End If
-        If oMailSend.CCEMailAdress.Length > 0 Then
-            Dim CC As New MailAddress(oMailSend.CCEMailAdress)
-            oMailMesage.CC.Add(CC)
-        End If
-
-        If oMailSend.FileList.Length > 0 Then
-            Try
-                ' A trailing comma leaves an empty name. Attachment then throws, and the whole
-                ' send stops with an ERROR result.
-                Dim aFileList As String() = oMailSend.FileList.Split(",")
-                For Each cFileName As String In aFileList
-                    filename = Trim(cFileName)
-                    Dim data As New Attachment(filename, MediaTypeNames.Application.Octet)
-                    Dim disposition As ContentDisposition = data.ContentDisposition
-                    ' The file's own timestamps go into the Content-Disposition header, so the
-                    ' recipient sees when the file was made and changed.
-                    disposition.CreationDate = File.GetCreationTime(filename)
-                    disposition.ModificationDate = File.GetLastWriteTime(filename)
-                    disposition.ReadDate = File.GetLastAccessTime(filename)
-                    oMailMesage.Attachments.Add(data)
-                    Dim disposition2 As ContentDisposition = data.ContentDisposition
-                    Console.WriteLine("Content disposition: " & filename)
-                    Console.WriteLine(disposition2.ToString())
-                    Console.WriteLine("File {0}", disposition2.FileName)
-                    Console.WriteLine("Size {0}", disposition2.Size)
-                    Console.WriteLine("Creation {0}", disposition2.CreationDate)
-                    Console.WriteLine("Modification {0}", disposition2.ModificationDate)
-                    Console.WriteLine("Read {0}", disposition2.ReadDate)
-                    Console.WriteLine("Inline {0}", disposition2.Inline)
-                    Console.WriteLine("Parameters: {0}", disposition2.Parameters.Count)
-
-                    For Each d As DictionaryEntry In disposition2.Parameters
-                        Console.WriteLine("{0} = {1}", d.Key, d.Value)
-                    Next
-                Next
-            Catch ex As Exception
-                ' One failing attachment stops everything before the server is contacted, so
-                ' no mail is sent.
-                cBack = "ERROR: While adding Files. " & ex.ToString()
-                Return cBack
-            End Try
-
-        End If
-
-        Dim client As New SmtpClient(oEMail.Host, CInt(oEMail.Port))
-        client.UseDefaultCredentials = False
-        client.Credentials = New NetworkCredential(oEMail.User, oEMail.Pass)
-        client.EnableSsl = CBool(oEMail.SSL)
-
-        ' This setting is process-wide and has to be in place before Send opens the
-        ' connection.
-        ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls Or SecurityProtocolType.Tls11 Or SecurityProtocolType.Tls12 Or SecurityProtocolType.Tls13
-
-        Try
-            client.Send(oMailMesage)
-            cBack = "OK"
-        Catch ex As Exception
-            Console.WriteLine("Exception caught in CreateMessageWithAttachment(): {0}", ex.ToString())
-            cBack = "ERROR: While sending mail - " & ex.ToString()
-            If ex.InnerException IsNot Nothing Then
-                cBack = cBack & vbCrLf & "Inner Exception: " & ex.InnerException.ToString()
+        Using oMailMesage As New MailMessage(oEMail.FromEMailAdress, oMailSend.ToEMailAdress, oMailSend.Subject, oMailSend.Body)
+            oMailMesage.From = New MailAddress(oEMail.FromEMailAdress, oEMail.FromEMailName)
+            If oEMail.ReplyEMailAdress.Length > 0 Then
+                oMailMesage.ReplyToList.Add(oEMail.ReplyEMailAdress)
             End If
-        End Try
+
+            ' An empty string means the field is unused. A null in the JSON leaves the non-empty
+            ' default in place, so these fields are never Nothing here.
+            If oMailSend.BCCEMailAdress.Length > 0 Then
+                Dim BCC As New MailAddress(oMailSend.BCCEMailAdress)
+                oMailMesage.Bcc.Add(BCC)
+            End If
+            If oMailSend.CCEMailAdress.Length > 0 Then
+                Dim CC As New MailAddress(oMailSend.CCEMailAdress)
+                oMailMesage.CC.Add(CC)
+            End If
+
+            If oMailSend.FileList.Length > 0 Then
+                Try
+                    ' A trailing comma leaves an empty name. Attachment then throws, and the whole
+                    ' send stops with an ERROR result.
+                    Dim aFileList As String() = oMailSend.FileList.Split(",")
+                    For Each cFileName As String In aFileList
+                        filename = Trim(cFileName)
+                        Dim data As New Attachment(filename, MediaTypeNames.Application.Octet)
+                        Dim disposition As ContentDisposition = data.ContentDisposition
+                        ' The file's own timestamps go into the Content-Disposition header, so the
+                        ' recipient sees when the file was made and changed.
+                        disposition.CreationDate = File.GetCreationTime(filename)
+                        disposition.ModificationDate = File.GetLastWriteTime(filename)
+                        disposition.ReadDate = File.GetLastAccessTime(filename)
+                        oMailMesage.Attachments.Add(data)
+                        Dim disposition2 As ContentDisposition = data.ContentDisposition
+                        Console.WriteLine("Content disposition: " & filename)
+                        Console.WriteLine(disposition2.ToString())
+                        Console.WriteLine("File {0}", disposition2.FileName)
+                        Console.WriteLine("Size {0}", disposition2.Size)
+                        Console.WriteLine("Creation {0}", disposition2.CreationDate)
+                        Console.WriteLine("Modification {0}", disposition2.ModificationDate)
+                        Console.WriteLine("Read {0}", disposition2.ReadDate)
+                        Console.WriteLine("Inline {0}", disposition2.Inline)
+                        Console.WriteLine("Parameters: {0}", disposition2.Parameters.Count)
+
+                        For Each d As DictionaryEntry In disposition2.Parameters
+                            Console.WriteLine("{0} = {1}", d.Key, d.Value)
+                        Next
+                    Next
+                Catch ex As Exception
+                    ' One failing attachment stops everything before the server is contacted, so
+                    ' no mail is sent.
+                    cBack = "ERROR: While adding Files. " & ex.ToString()
+                    Return cBack
+                End Try
+
+            End If
+
+            Dim client As New SmtpClient(oEMail.Host, CInt(oEMail.Port))
+            client.UseDefaultCredentials = False
+            client.Credentials = New NetworkCredential(oEMail.User, oEMail.Pass)
+            client.EnableSsl = CBool(oEMail.SSL)
+
+            ' This setting is process-wide and has to be in place before Send opens the
+            ' connection.
+            ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls Or SecurityProtocolType.Tls11 Or SecurityProtocolType.Tls12 Or SecurityProtocolType.Tls13
+
+            Try
+                client.Send(oMailMesage)
+                cBack = "OK"
+            Catch ex As Exception
+                Console.WriteLine("Exception caught in CreateMessageWithAttachment(): {0}", ex.ToString())
+                cBack = "ERROR: While sending mail - " & ex.ToString()
+                If ex.InnerException IsNot Nothing Then
+                    cBack = cBack & vbCrLf & "Inner Exception: " & ex.InnerException.ToString()
+                End If
+            End Try
+            client.Dispose()
+        End Using
 
         Return cBack
     End Function

@@ -208,8 +208,9 @@ Namespace Model
                 "Das Resultat wird in MailSendBack.txt gespeichert als OK oder ERROR: Fehlermeldung."
             ' Program splits this on commas and trims each part, so "a.txt, b.txt" attaches a.txt
             ' and b.txt. Relative names resolve against the working directory, not the program
-            ' folder. An empty string means no attachments.
-            f_FileList = "EMail_Send.txt, MailSend.txt"
+            ' folder, so the defaults name the two settings files there by full path. An empty
+            ' string means no attachments.
+            f_FileList = AppContext.BaseDirectory & "EMail_Send.txt, " & AppContext.BaseDirectory & "MailSend.txt"
         End Sub
     End Class
 End Namespace
