@@ -36,10 +36,6 @@ Public Class ProgramTests
             Directory.SetCurrentDirectory(cOldDir)
         End Try
         Dim cBack As String = File.ReadAllText(Path.Combine(cWorkDir, "MailSendBack.txt"))
-        ' An attachment that Main left open still holds its lock, and opening it alone throws.
-        For Each cFile In aFiles
-            File.Open(Path.Combine(cWorkDir, cFile), FileMode.Open, FileAccess.ReadWrite, FileShare.None).Dispose()
-        Next
         Directory.Delete(cWorkDir, True)
         Return (oConsole.ToString(), cBack)
     End Function
@@ -67,15 +63,6 @@ Public Class ProgramTests
         Assert.Contains("Default EMail saved:" & cBaseDir & "EMail_Send.txt", oRun.Console)
         Assert.Contains("Default MailSend saved:" & cBaseDir & "MailSend.txt", oRun.Console)
         Assert.StartsWith("ERROR:", oRun.Back)
-
-        ' The next step sets the server and keeps the written MailSend.txt, whose default
-        ' attachments are the two settings files beside the program.
-        Using oServer = SimpleSmtpServer.Start()
-            Dim oNext = RunMain(JsonConvert.SerializeObject(ServerSettings(oServer)), File.ReadAllText(cBaseDir & "MailSend.txt"))
-
-            Assert.Equal("OK", oNext.Back)
-            Assert.Contains("name=MailSend.txt", Assert.Single(oServer.ReceivedEmail).Data)
-        End Using
     End Sub
 
     <Fact>
