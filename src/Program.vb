@@ -37,21 +37,21 @@ Module Program
     Public Function CreateMessageWithAttachment() As String
         Dim filename As String = "EMail_Send.txt"
 
-        Using oMailMesage As New MailMessage(oEMail.FromEMailAdress, oMailSend.ToEMailAdress, oMailSend.Subject, oMailSend.Body)
-            oMailMesage.From = New MailAddress(oEMail.FromEMailAdress, oEMail.FromEMailName)
+        Using oMailMessage As New MailMessage(oEMail.FromEMailAdress, oMailSend.ToEMailAdress, oMailSend.Subject, oMailSend.Body)
+            oMailMessage.From = New MailAddress(oEMail.FromEMailAdress, oEMail.FromEMailName)
             If oEMail.ReplyEMailAdress.Length > 0 Then
-                oMailMesage.ReplyToList.Add(oEMail.ReplyEMailAdress)
+                oMailMessage.ReplyToList.Add(oEMail.ReplyEMailAdress)
             End If
 
             ' An empty string means the field is unused. A null in the JSON leaves the non-empty
             ' default in place, so these fields are never Nothing here.
             If oMailSend.BCCEMailAdress.Length > 0 Then
                 Dim BCC As New MailAddress(oMailSend.BCCEMailAdress)
-                oMailMesage.Bcc.Add(BCC)
+                oMailMessage.Bcc.Add(BCC)
             End If
             If oMailSend.CCEMailAdress.Length > 0 Then
                 Dim CC As New MailAddress(oMailSend.CCEMailAdress)
-                oMailMesage.CC.Add(CC)
+                oMailMessage.CC.Add(CC)
             End If
 
             If oMailSend.FileList.Length > 0 Then
@@ -68,7 +68,7 @@ Module Program
                         disposition.CreationDate = File.GetCreationTime(filename)
                         disposition.ModificationDate = File.GetLastWriteTime(filename)
                         disposition.ReadDate = File.GetLastAccessTime(filename)
-                        oMailMesage.Attachments.Add(data)
+                        oMailMessage.Attachments.Add(data)
                         Dim disposition2 As ContentDisposition = data.ContentDisposition
                         Console.WriteLine("Content disposition: " & filename)
                         Console.WriteLine(disposition2.ToString())
@@ -103,7 +103,7 @@ Module Program
             ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls Or SecurityProtocolType.Tls11 Or SecurityProtocolType.Tls12 Or SecurityProtocolType.Tls13
 
             Try
-                client.Send(oMailMesage)
+                client.Send(oMailMessage)
                 cBack = "OK"
             Catch ex As Exception
                 Console.WriteLine("Exception caught in CreateMessageWithAttachment(): {0}", ex.ToString())
