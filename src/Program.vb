@@ -69,18 +69,17 @@ Module Program
                         disposition.ModificationDate = File.GetLastWriteTime(filename)
                         disposition.ReadDate = File.GetLastAccessTime(filename)
                         oMailMessage.Attachments.Add(data)
-                        Dim disposition2 As ContentDisposition = data.ContentDisposition
                         Console.WriteLine("Content disposition: " & filename)
-                        Console.WriteLine(disposition2.ToString())
-                        Console.WriteLine("File {0}", disposition2.FileName)
-                        Console.WriteLine("Size {0}", disposition2.Size)
-                        Console.WriteLine("Creation {0}", disposition2.CreationDate)
-                        Console.WriteLine("Modification {0}", disposition2.ModificationDate)
-                        Console.WriteLine("Read {0}", disposition2.ReadDate)
-                        Console.WriteLine("Inline {0}", disposition2.Inline)
-                        Console.WriteLine("Parameters: {0}", disposition2.Parameters.Count)
+                        Console.WriteLine(disposition.ToString())
+                        Console.WriteLine("File {0}", disposition.FileName)
+                        Console.WriteLine("Size {0}", disposition.Size)
+                        Console.WriteLine("Creation {0}", disposition.CreationDate)
+                        Console.WriteLine("Modification {0}", disposition.ModificationDate)
+                        Console.WriteLine("Read {0}", disposition.ReadDate)
+                        Console.WriteLine("Inline {0}", disposition.Inline)
+                        Console.WriteLine("Parameters: {0}", disposition.Parameters.Count)
 
-                        For Each d As DictionaryEntry In disposition2.Parameters
+                        For Each d As DictionaryEntry In disposition.Parameters
                             Console.WriteLine("{0} = {1}", d.Key, d.Value)
                         Next
                     Next
