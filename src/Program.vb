@@ -18,11 +18,10 @@ Module Program
 
             Console.WriteLine("Send to " & oMailSend.ToEMailAdress & " with  Server " & oEMail.Host & vbCrLf)
 
-            Dim cMailSend As String = ""
             ' The result travels through the module field cBack, which the function sets on
             ' every path that returns. A thrown exception from a bad address, Port or SSL
             ' lands in the Catch below and is reported as a loading error.
-            cMailSend = CreateMessageWithAttachment()
+            CreateMessageWithAttachment()
         Catch ex As Exception
             cBack = "ERROR: While loading Mail-Settings - " & ex.ToString()
         End Try
@@ -209,7 +208,6 @@ Module Program
                         cMessage &= vbCrLf & vbCrLf & "InnerEX: " & ex.InnerException.Message
                     End If
 
-                    Dim lOKNoLoop As Boolean = True
                     Try
                         File.WriteAllText(cPathFileName, cInhalt)
                         If File.ReadAllText(cPathFileName) = cInhalt Then
